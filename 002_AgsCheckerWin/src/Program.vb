@@ -1,0 +1,17 @@
+Option Strict On
+
+''' <summary>
+''' Application entry point for Ags4CheckerWin.
+''' </summary>
+Module Program
+
+    <STAThread()>
+    Sub Main()
+        Application.EnableVisualStyles()
+        ' Must run before any window is created, otherwise it throws
+        ' InvalidOperationException.
+        Application.SetCompatibleTextRenderingDefault(False)
+        Application.Run(New FormMain())
+    End Sub
+
+End Module
