@@ -728,7 +728,7 @@ Public Class AgsValidator
     ''' inside quotes stay in the value. Text outside quotes is kept as is, so "A", "B" gives "A"
     ''' and " B". The result always has at least one item; an empty line gives one empty string.
     ''' </summary>
-    Private Shared Function ParseCsvLine(line As String) As List(Of String)
+    Friend Shared Function ParseCsvLine(line As String) As List(Of String)
         Dim result As New List(Of String)
         Dim current As New StringBuilder()
         Dim inQuotes As Boolean = False
@@ -2033,7 +2033,7 @@ Public Class AgsValidator
     ''' Removes only exactly empty trailing items and keeps whitespace items. ["A","",""] becomes
     ''' ["A"], and [""] becomes an empty list.
     ''' </summary>
-    Private Shared Sub TrimTrailingEmpty(items As List(Of String))
+    Friend Shared Sub TrimTrailingEmpty(items As List(Of String))
         While items.Count > 0 AndAlso items(items.Count - 1) = ""
             items.RemoveAt(items.Count - 1)
         End While
