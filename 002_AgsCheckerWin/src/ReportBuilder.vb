@@ -341,6 +341,9 @@ Module ReportBuilder
         hdr.AddNumPagesField()
 
         ' Render and save
+        ' Without a font resolver no font is found outside Windows. It can be set only once,
+        ' before the first render.
+        If PdfSharp.Fonts.GlobalFontSettings.FontResolver Is Nothing Then PdfSharp.Fonts.GlobalFontSettings.FontResolver = New PdfSharp.Snippets.Font.FailsafeFontResolver()
         Dim renderer = New PdfDocumentRenderer() With {.Document = doc}
         ' Layout happens here. PdfDocument has nothing to save until RenderDocument has run.
         renderer.RenderDocument()
