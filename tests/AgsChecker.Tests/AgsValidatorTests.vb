@@ -1,0 +1,30 @@
+''' <summary>
+''' The AGS 3.1 checker's rules on copies of the clean AGS 3.1 file with one text replaced, and
+''' AgsAnalyzer's reading of continued headings and continuation rows.
+''' </summary>
+Public Class AgsValidatorTests
+    Private Const Clean As String = "ags3_1_clean.ags"
+
+    <Theory>
+    <InlineData("""Harbour Road""", """Harbour Road°""", "ERROR", "Rule 1", 4, "**PROJ")>
+    <InlineData("""<UNITS>"","""",""m"",""m"",""m"",""m""" & vbCrLf, "", "ERROR", "Rule 18", 8, "**HOLE")>
+    <InlineData("""BH1"",""CP""", "BH1,""CP""", "ERROR", "Rule 8", 9, "**HOLE")>
+    <InlineData("""12.50""", """abc""", "ERROR", "Rule 7 (numeric)", 9, "**HOLE")>
+    <InlineData("""Dense grey SAND"",""301""", """Dense grey SAND"",""999""", "WARNING", "ABBR", 16, "**GEOL")>
+    <InlineData("""3.1""", """4.0""", "ERROR", "Version", 4, "**PROJ")>
+    Public Sub RuleFaultsAreFoundAtTheirLine(find As String, replacement As String, severity As String, rule As String, line As Integer, group As String)
+        Dim issues = AgsValidator.Validate(FaultyCopy(Clean, find, replacement))
+        Assert.Contains(issues, Function(i) i.Severity = severity AndAlso i.RuleRef = rule AndAlso i.LineNumber = line AndAlso i.GroupName = group)
+    End Sub
+
+    <Fact>
+    Public Sub AnalyzerReadsContinuedHeadingsAndSkipsContinuationRows()
+        Dim file = FaultyCopy(Clean,
+                              """*PROJ_ID"",""*PROJ_NAME"",", """*PROJ_ID"",""*PROJ_NAME""," & vbCrLf,
+                              """BH2"",""CP"",""523190.75"",""178470.30"",""12.80"",""20.00""" & vbCrLf,
+                              """BH2"",""CP"",""523190.75"",""178470.30"",""12.80"",""20.00""" & vbCrLf & """<CONT>"","""",""5""" & vbCrLf)
+        Dim summary = AgsAnalyzer.Analyze(file)
+        Assert.Equal({"3.1", "P031", "Harbour Road"}, {summary.AgsVersion, summary.ProjId, summary.ProjName})
+        Assert.Equal({2, 29, 5}, {summary.Boreholes, summary.TotalLines, summary.TotalGroups})
+    End Sub
+End Class
