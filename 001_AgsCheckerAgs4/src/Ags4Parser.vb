@@ -84,10 +84,10 @@ Friend NotInheritable Class Ags4Parser
         Dim position As Integer = 0
         Do
             Dim value As New StringBuilder()
-            Dim quoted As Boolean = position < text.Length AndAlso text(position) = """"c
-            If quoted Then
+            ' True once the field's opening quote has found its closing quote.
+            Dim closed As Boolean = False
+            If position < text.Length AndAlso text(position) = """"c Then
                 position += 1
-                quoted = False
                 While position < text.Length
                     If text(position) <> """"c Then
                         value.Append(text(position))
@@ -95,7 +95,7 @@ Friend NotInheritable Class Ags4Parser
                         value.Append(""""c)
                         position += 1
                     Else
-                        quoted = True
+                        closed = True
                         position += 1
                         Exit While
                     End If
@@ -106,9 +106,9 @@ Friend NotInheritable Class Ags4Parser
             While position < text.Length AndAlso text(position) <> ","c
                 value.Append(text(position))
                 position += 1
-                quoted = False
+                closed = False
             End While
-            If Not quoted Then problem = QuotingError
+            If Not closed Then problem = QuotingError
             fields.Add(value.ToString())
             If position >= text.Length Then Return problem
             position += 1
