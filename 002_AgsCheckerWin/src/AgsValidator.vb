@@ -274,11 +274,13 @@ Public Class AgsValidator
                     Dim items = ParseCsvLine(line)
                     ' Blanking the marker keeps positions aligned. In "<UNITS>","","m" the marker
                     ' sits under the first heading, so unitTokens(2) = "m" pairs with Headings(2).
+                    ' On a continued line the marker stands under no heading and is removed.
                     If items.Count > 0 AndAlso String.Equals(items(0), "<UNITS>", StringComparison.OrdinalIgnoreCase) Then
-                        items(0) = ""
+                        If haveUnitContinuation Then items.RemoveAt(0) Else items(0) = ""
                     End If
-                    ' Removing trailing empty values
-                    TrimTrailingEmpty(items)
+                    ' Only the empty value after a trailing comma is removed. Blank units before it
+                    ' keep their places, so the next line's units stay aligned.
+                    If line.TrimEnd().EndsWith(",") Then items.RemoveAt(items.Count - 1)
                     If haveUnitContinuation AndAlso items.Count > 0 AndAlso items(0).Length = 0 Then
                         Issues.Add(IssueFactory.MakeIssue("ERROR", "Rule 18a", grp.Name, origLine(idx), "", "Continued UNITS line must not start with a comma (remove the leading empty value).", "", path))
                         pendingUnitsLine = line
@@ -381,6 +383,10 @@ Public Class AgsValidator
                         ' Column 0 holds the <CONT> marker, so merging starts at column 1. Values
                         ' past the last heading are ignored.
                         Dim maxCols = Math.Min(cols.Count - 1, grp.Headings.Count - 1)
+                        ' A short target row is padded so every merged column has a place.
+                        While target.Count <= maxCols
+                            target.Add("")
+                        End While
                         For c = 1 To maxCols
                             ' Values are trimmed and appended with no separator. " clay" added to
                             ' "Soft" gives "Softclay".

@@ -114,7 +114,7 @@ Public Module KeyUniqueMap
             {"ISTR", New List(Of KeyDef) From {KD("*?HOLE_ID"), KD("*?ISTR_TOP"), KD("*?ISTR_TESN")}},
             {"IVAN", New List(Of KeyDef) From {KD("*HOLE_ID"), KD("*IVAN_DPTH"), KD("*IVAN_TESN")}},
             {"LEMC", New List(Of KeyDef) From {KD("*?HOLE_ID"), KD("*?SAMP_TOP"), KD("*?SAMP_REF"),
-                                              KD("*?SAMP_TYPE"), KD("*?SPEC_REF"), KD("*?SPEC_DEPH")}},
+                                              KD("*?SAMP_TYPE"), KD("*?SPEC_REF"), KD("*?SPEC_DPTH")}},
             {"MONP", New List(Of KeyDef) From {KD("*?HOLE_ID"), KD("*?MONP_DIS"), KD("*?MONP_ID")}},
             {"MONR", New List(Of KeyDef) From {KD("*?HOLE_ID"), KD("*?MONP_DIS"), KD("*?MONP_ID"),
                                               KD("*?MONR_DATE"), KD("*?MONR_TIME")}},

@@ -17,6 +17,18 @@ Public Class AgsValidatorTests
         Assert.Contains(issues, Function(i) i.Severity = severity AndAlso i.RuleRef = rule AndAlso i.LineNumber = line AndAlso i.GroupName = group)
     End Sub
 
+    ' A UNITS line continued on a second "<UNITS>" line; a short data row completed by its <CONT>
+    ' row; LEMC rows that differ only in the specimen depth.
+    <Theory>
+    <InlineData("""<UNITS>"","""",""m"",""m"",""m"",""m""", """<UNITS>"",""""," & vbCrLf & """<UNITS>"",""m"",""m"",""m"",""m""")>
+    <InlineData("""Firm grey CLAY"",""201""", """Firm grey CLAY""" & vbCrLf & """<CONT>"","""","""","""",""201""")>
+    <InlineData("""**ABBR""", """**LEMC""" & vbCrLf & """*HOLE_ID"",""*SAMP_TOP"",""*SAMP_REF"",""*SAMP_TYPE"",""*SPEC_REF"",""*SPEC_DPTH""" & vbCrLf &
+        """<UNITS>"",""m"","""","""","""",""m""" & vbCrLf & """BH1"",""1.00"",""1"",""U"",""1"",""1.10""" & vbCrLf & """BH1"",""1.00"",""1"",""U"",""1"",""1.20""" & vbCrLf & """**ABBR""")>
+    Public Sub ValidContinuationsAndKeysGiveNoError(find As String, replacement As String)
+        Dim issues = AgsValidator.Validate(FaultyCopy(Clean, find, replacement))
+        Assert.DoesNotContain(issues, Function(i) i.Severity = "ERROR")
+    End Sub
+
     <Fact>
     Public Sub AnalyzerReadsContinuedHeadingsAndSkipsContinuationRows()
         Dim file = FaultyCopy(Clean,
