@@ -162,7 +162,7 @@ Public Class AgsValidator
 
             ' HEADINGS may span several physical lines. Each one is checked on its own, and its
             ' tokens are appended in order to grp.Headings.
-            While idx < nonBlank.Count AndAlso nonBlank(idx).StartsWith("""*")
+            While idx < nonBlank.Count AndAlso nonBlank(idx).StartsWith("""*") AndAlso Not nonBlank(idx).StartsWith("""**")
                 Dim line = nonBlank(idx)
                 If Not IsQuotedCsvLine(line, allowTrailingComma:=True) Then
                     Issues.Add(IssueFactory.MakeIssue("ERROR", "Rule 8", grp.Name, origLine(idx), "", "HEADINGS line is not fully quoted CSV.", "", path))
