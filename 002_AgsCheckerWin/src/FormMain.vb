@@ -26,7 +26,7 @@ Public Class FormMain
     Private ReadOnly displayedIssues As New List(Of ValidationIssue)()
     ''' <summary>
     ''' Export and report refuse to run until this is True. Anything that changes the file list or
-    ''' the format mode sets it back to False.
+    ''' the format mode, or starts a run, sets it back to False.
     ''' </summary>
     Private hasRunChecks As Boolean = False
     Private statusResetCts As CancellationTokenSource = Nothing
@@ -747,6 +747,7 @@ Public Class FormMain
         SetStatus("Checking...")
         grid.Rows.Clear()
         allIssues.Clear()
+        hasRunChecks = False
 
         Dim files As List(Of String) = lstFiles.Items.Cast(Of String)().ToList()
         Dim total As Integer = files.Count

@@ -42,6 +42,29 @@ Public Class FormMainTests
         End Using
     End Sub
 
+    <Fact>
+    Public Sub ANewRunWithdrawsTheEarlierResultsFromExportAndReportUntilItEnds()
+        Using form As New FormMain()
+            Dim handle = form.Handle
+            form.lstFiles.Items.Add(DataFile("ags3_1_faults.ags"))
+            For run = 1 To 2
+                ' The run's worker waits for the window before it ends, so the run is still
+                ' checking when its handler returns.
+                CallPrivate(form, "btnRun_Click", Nothing, EventArgs.Empty)
+                Dim resultsOfferedDuringRun = PrivateField(Of Boolean)(form, "hasRunChecks")
+                Dim title = DialogShownBy(Sub()
+                                              Dim waited = Stopwatch.StartNew()
+                                              While Not form.btnRun.Enabled AndAlso waited.Elapsed.TotalSeconds < 10
+                                                  Application.DoEvents()
+                                              End While
+                                          End Sub)
+                Assert.Equal("AGS Checking Summary", title)
+                Assert.False(resultsOfferedDuringRun)
+                Assert.True(PrivateField(Of Boolean)(form, "hasRunChecks"))
+            Next
+        End Using
+    End Sub
+
     <Theory>
     <InlineData("ags4_1_1_clean.ags", 1, "AGS 3.1", "AGS 4 row descriptors but AGS 3.1 was selected")>
     <InlineData("ags4_2_clean.ags", 2, "AGS 4.1.1", "declares AGS 4.2 but AGS 4.1.1 was selected")>
