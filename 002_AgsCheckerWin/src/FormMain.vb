@@ -114,6 +114,7 @@ Public Class FormMain
                 ' re-adding known files keeps them.
                 If added Then
                     hasRunChecks = False
+                    grid.Rows.Clear()
                     allIssues.Clear()
                     displayedIssues.Clear()
                     ShowDetectedFormatStatus()
@@ -397,6 +398,7 @@ Public Class FormMain
         "PDF export",
         MessageBoxButtons.OK,
         MessageBoxIcon.Information)
+                If savedTxt Is Nothing Then Exit Sub
             End Try
 
             Dim msg As New System.Text.StringBuilder()
