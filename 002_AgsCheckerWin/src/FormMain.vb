@@ -180,24 +180,30 @@ Public Class FormMain
     }
             If sfd.ShowDialog(Me) <> DialogResult.OK Then Exit Sub
 
-            ' Overwrites any existing file. Encoding.UTF8 writes a byte-order mark.
-            Using writer As New StreamWriter(sfd.FileName, False, System.Text.Encoding.UTF8)
-                ' The column order here must match the order of the CsvSafe arguments below.
-                writer.WriteLine("Format,Severity,Rule,Group,Line,Field,Message,Value,File")
+            Try
+                ' Overwrites any existing file. Encoding.UTF8 writes a byte-order mark.
+                Using writer As New StreamWriter(sfd.FileName, False, System.Text.Encoding.UTF8)
+                    ' The column order here must match the order of the CsvSafe arguments below.
+                    writer.WriteLine("Format,Severity,Rule,Group,Line,Field,Message,Value,File")
 
-                For Each iss In issuesToReport
-                    writer.WriteLine(String.Join(",",
-                    CsvSafe(iss.FormatName),
-                    CsvSafe(iss.Severity),
-                    CsvSafe(iss.RuleRef),
-                    CsvSafe(iss.GroupName),
-                    CsvSafe(iss.LineNumber.ToString()),
-                    CsvSafe(iss.FieldName),
-                    CsvSafe(iss.Message),
-                    CsvSafe(iss.CellValue),
-                    CsvSafe(iss.SourcePath)))
-                Next
-            End Using
+                    For Each iss In issuesToReport
+                        writer.WriteLine(String.Join(",",
+                        CsvSafe(iss.FormatName),
+                        CsvSafe(iss.Severity),
+                        CsvSafe(iss.RuleRef),
+                        CsvSafe(iss.GroupName),
+                        CsvSafe(iss.LineNumber.ToString()),
+                        CsvSafe(iss.FieldName),
+                        CsvSafe(iss.Message),
+                        CsvSafe(iss.CellValue),
+                        CsvSafe(iss.SourcePath)))
+                    Next
+                End Using
+            Catch ex As Exception
+                ' A file that cannot be written (open in another program, or no rights) is not saved.
+                MessageBox.Show(Me, "The CSV file could not be saved." & Environment.NewLine & Environment.NewLine & "Error: " & ex.Message, "Export CSV", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                Exit Sub
+            End Try
 
             SetStatus($"Report saved: {sfd.FileName}", "success", 0)
             MessageBox.Show(Me, "CSV report saved:" & Environment.NewLine & "  " & sfd.FileName & Environment.NewLine & Environment.NewLine & "You can now open it to review or share.", "Export CSV", MessageBoxButtons.OK, MessageBoxIcon.Information)

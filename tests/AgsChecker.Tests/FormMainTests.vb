@@ -106,6 +106,21 @@ Public Class FormMainTests
     End Sub
 
     <Fact>
+    Public Sub ExportCsvWritesTheFindingsOrSaysTheFileCouldNotBeSaved()
+        Using form As New FormMain()
+            form.lstFiles.Items.Add(DataFile("ags3_1_faults.ags"))
+            PrivateField(Of List(Of ValidationIssue))(form, "allIssues").Add(New ValidationIssue With {.Severity = "ERROR", .RuleRef = "Rule 12", .LineNumber = 16})
+            GetType(FormMain).GetField("hasRunChecks", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).SetValue(form, True)
+            ' A folder named like a CSV file cannot be written as one.
+            Dim folder = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") & ".csv")).FullName
+            For Each target In {Path.Combine(folder, "found.csv"), folder}
+                Assert.Equal("Export CSV", DialogShownBy(Sub() CallPrivate(form, "btnExport_Click", Nothing, EventArgs.Empty), target))
+            Next
+            Assert.Contains("""ERROR"",""Rule 12"","""",""16""", File.ReadAllText(Path.Combine(folder, "found.csv")))
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CsvFieldsAreQuotedWithInnerQuotesDoubled()
         Assert.Equal("""a """"b"""",c""", CallPrivate(Nothing, "CsvSafe", "a ""b"",c"))
         Assert.Equal("""""", CallPrivate(Nothing, "CsvSafe", New Object() {Nothing}))

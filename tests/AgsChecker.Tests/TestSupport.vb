@@ -39,15 +39,19 @@ Friend Module TestSupport
 
     ''' <summary>
     ''' Runs an action that opens a modal dialog, closes the first dialog that opens, and returns its
-    ''' title; Nothing when none opened.
+    ''' title; Nothing when none opened. A save dialog is first given the name saveAs and saved.
     ''' </summary>
-    Friend Function DialogShownBy(action As Action) As String
+    Friend Function DialogShownBy(action As Action, Optional saveAs As String = Nothing) As String
         Dim title As String = Nothing
         Using closer As New Timer() With {.Interval = 200}
             AddHandler closer.Tick,
                 Sub()
                     Dim dialog = Application.OpenForms.Cast(Of Form)().FirstOrDefault(Function(f) f.Modal)
-                    If dialog IsNot Nothing Then
+                    Dim save = dialog?.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text = "Save")
+                    If save IsNot Nothing Then
+                        dialog.Controls.OfType(Of ComboBox)().First(Function(c) c.DropDownStyle = ComboBoxStyle.DropDown).Text = saveAs
+                        save.PerformClick()
+                    ElseIf dialog IsNot Nothing Then
                         title = dialog.Text
                         dialog.Close()
                     End If
