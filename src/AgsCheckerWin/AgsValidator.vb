@@ -57,7 +57,6 @@ Public Class AgsValidator
     Public Shared Function Validate(path As String) As List(Of ValidationIssue)
         Dim Issues As New List(Of ValidationIssue)
 
-        ' this section added 
         Dim bytes As Byte() = System.IO.File.ReadAllBytes(path)
         ' Holds one entry per line, so each line produces at most one Rule 1 issue however many
         ' high bytes it contains.
@@ -86,7 +85,6 @@ Public Class AgsValidator
                 End If
             End If
         Next
-        ' end this section added
 
         ' Read as ASCII so any remaining non-ASCII bytes arrive as "?"
         ' (those cases are also reported by the byte-level check above).

@@ -35,7 +35,7 @@ Public Class FormMain
     Public Sub New()
         InitializeComponent()
         grid.ShowCellToolTips = True
-        cboFormat.SelectedIndex = 0
+        cboFormat.SelectedIndex = FormatModeAutomatic
         UpdateExportLevelText()
         Me.Text = $"AGS Rules Checker v{Application.ProductVersion} - Ixritra Technical Support"
     End Sub

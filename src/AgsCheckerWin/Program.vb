@@ -1,7 +1,7 @@
 Option Strict On
 
 ''' <summary>
-''' Application entry point for Ags4CheckerWin.
+''' Application entry point for AgsCheckerWin.
 ''' </summary>
 Module Program
 
