@@ -82,9 +82,9 @@ Module ReportBuilder
             sb.AppendLine("Boreholes:       " & bh.ToString())
             sb.AppendLine("Total lines:     " & lines.ToString())
             sb.AppendLine("Total groups:    " & groups.ToString())
-            sb.AppendLine("Errors:          " & fileErrs.ToString())
-            sb.AppendLine("Warnings:        " & fileWarns.ToString())
-            sb.AppendLine("Infos:           " & fileInfos.ToString())
+            sb.AppendLine("Errors:          " & fileErrs)
+            sb.AppendLine("Warnings:        " & fileWarns)
+            sb.AppendLine("Infos:           " & fileInfos)
             sb.AppendLine()
 
             ' Issue table (only when issues exist)
@@ -110,7 +110,7 @@ Module ReportBuilder
                     Dim it = fileIssues(i)
                     ' Values are written as they are. A '|' inside a message or value reads as an
                     ' extra column.
-                    sb.AppendLine($"{(i + 1).ToString()} | {it.Severity} | {it.RuleRef} | {it.GroupName} | {it.LineNumber} | {Nz(it.FieldName)} | {Nz(it.Message)} | {Nz(it.CellValue)}")
+                    sb.AppendLine($"{i + 1} | {it.Severity} | {it.RuleRef} | {it.GroupName} | {it.LineNumber} | {Nz(it.FieldName)} | {Nz(it.Message)} | {Nz(it.CellValue)}")
 
                 Next
                 sb.AppendLine()
@@ -259,9 +259,9 @@ Module ReportBuilder
             AddKvRow(kv, "Boreholes", bh.ToString())
             AddKvRow(kv, "Total lines", lines.ToString())
             AddKvRow(kv, "Total groups", groups.ToString())
-            AddKvRow(kv, "Errors", fileErrs.ToString())
-            AddKvRow(kv, "Warnings", fileWarns.ToString())
-            AddKvRow(kv, "Infos", fileInfos.ToString())
+            AddKvRow(kv, "Errors", fileErrs)
+            AddKvRow(kv, "Warnings", fileWarns)
+            AddKvRow(kv, "Infos", fileInfos)
 
             sec.AddParagraph().Format.SpaceAfter = "1mm"
             ' Issues table (only when issues exist)
@@ -327,18 +327,18 @@ Module ReportBuilder
         tt.Format.Font.Size = 8
 
         AddKvRow(tt, "Files", totalFiles.ToString())
-        AddKvRow(tt, "Errors", totalErrs.ToString())
-        AddKvRow(tt, "Warnings", totalWarns.ToString())
-        AddKvRow(tt, "Infos", totalInfos.ToString())
+        AddKvRow(tt, "Errors", totalErrs)
+        AddKvRow(tt, "Warnings", totalWarns)
+        AddKvRow(tt, "Infos", totalInfos)
 
         '  Centered footer with page numbers
-        Dim hdr As Paragraph = sec.Footers.Primary.AddParagraph()
-        hdr.Format.Alignment = ParagraphAlignment.Center
-        hdr.Format.Font.Size = 8
-        hdr.AddText("Page ")
-        hdr.AddPageField()
-        hdr.AddText(" of ")
-        hdr.AddNumPagesField()
+        Dim footer As Paragraph = sec.Footers.Primary.AddParagraph()
+        footer.Format.Alignment = ParagraphAlignment.Center
+        footer.Format.Font.Size = 8
+        footer.AddText("Page ")
+        footer.AddPageField()
+        footer.AddText(" of ")
+        footer.AddNumPagesField()
 
         ' Render and save
         ' Without a font resolver no font is found outside Windows. It can be set only once,
