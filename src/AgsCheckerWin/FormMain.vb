@@ -2,8 +2,6 @@ Imports AgsChecker.Ags4
 Imports System.IO
 Imports System.Threading
 
-Imports C = System.Drawing.Color
-
 Public Class FormMain
     Inherits Form
 
@@ -54,11 +52,11 @@ Public Class FormMain
             ' A null severity falls to Case Else and gets the default text colour.
             Select Case severity?.ToLowerInvariant()
                 Case "success"
-                    lblStatus.ForeColor = C.FromArgb(0, 128, 0)
+                    lblStatus.ForeColor = Color.Green
                 Case "warning"
-                    lblStatus.ForeColor = C.DarkOrange
+                    lblStatus.ForeColor = Color.DarkOrange
                 Case "error"
-                    lblStatus.ForeColor = C.DarkRed
+                    lblStatus.ForeColor = Color.DarkRed
                 Case Else
                     lblStatus.ForeColor = SystemColors.ControlText
             End Select
@@ -727,9 +725,9 @@ Public Class FormMain
         For Each row As DataGridViewRow In grid.Rows
             Dim sev As String = CStr(row.Cells("colSeverity").Value)
             If String.Equals(sev, "ERROR", StringComparison.OrdinalIgnoreCase) Then
-                row.DefaultCellStyle.BackColor = C.MistyRose
+                row.DefaultCellStyle.BackColor = Color.MistyRose
             ElseIf String.Equals(sev, "WARNING", StringComparison.OrdinalIgnoreCase) Then
-                row.DefaultCellStyle.BackColor = C.LemonChiffon
+                row.DefaultCellStyle.BackColor = Color.LemonChiffon
             End If
         Next
 
@@ -824,9 +822,9 @@ Public Class FormMain
                 Dim sev As String = CStr(row.Cells("colSeverity").Value)
 
                 If String.Equals(sev, "ERROR", StringComparison.OrdinalIgnoreCase) Then
-                    row.DefaultCellStyle.BackColor = C.MistyRose
+                    row.DefaultCellStyle.BackColor = Color.MistyRose
                 ElseIf String.Equals(sev, "WARNING", StringComparison.OrdinalIgnoreCase) Then
-                    row.DefaultCellStyle.BackColor = C.LemonChiffon
+                    row.DefaultCellStyle.BackColor = Color.LemonChiffon
                 End If
             Next
 
