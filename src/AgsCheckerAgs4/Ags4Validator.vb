@@ -352,7 +352,6 @@ Public NotInheritable Class Ags4Validator
 
     Private Shared Sub ValidateDataTypes(ByVal group As Ags4Group, ByVal definition As Ags4GroupDefinition, ByVal schema As Ags4Schema, ByVal document As Ags4Document, ByVal issues As List(Of Ags4Issue))
         If group.TypeRow Is Nothing OrElse group.HeadingRow Is Nothing Then Return
-        Dim relationConnector As String = Ags4Validator.FindTransactionValue(document, "TRAN_RCON", "+")
         For index As Integer = 1 To group.HeadingRow.Fields.Count - 1
             Dim heading As String = group.HeadingRow.Fields(index)
             Dim dataType As String = Ags4Schema.ValueAt(group.TypeRow, index).ToUpperInvariant()
@@ -807,9 +806,9 @@ Public NotInheritable Class Ags4Validator
                 If fset <> "" AndAlso fileName <> "" Then
                     ' Attached files are expected at <folder of the AGS
                     ' file>\FILE\<FILE_FSET>\<FILE_NAME>.
-                    Dim rootPath As String = Path.Combine(Path.GetDirectoryName(sourcePath), "FILE", fset, fileName)
-                    If Not File.Exists(rootPath) Then
-                        Ags4Validator.AddIssue(issues, "ERROR", "Rule 20", "FILE", row.LineNumber, "FILE_NAME", "The referenced file was not found at '" & rootPath & "'.", fileName)
+                    Dim attachedPath As String = Path.Combine(Path.GetDirectoryName(sourcePath), "FILE", fset, fileName)
+                    If Not File.Exists(attachedPath) Then
+                        Ags4Validator.AddIssue(issues, "ERROR", "Rule 20", "FILE", row.LineNumber, "FILE_NAME", "The referenced file was not found at '" & attachedPath & "'.", fileName)
                     End If
                 End If
             Next

@@ -5,7 +5,7 @@ Option Strict On
 ''' validation checks produce consistently shaped issues.
 ''' </summary>
 ''' <remarks>
-''' Pass the summarised file path (e.g. <c>"HOLE.GEOL"</c>) as <paramref name="src"/>.
+''' Pass the path of the checked file as <paramref name="src"/>.
 ''' </remarks>
 Public Module IssueFactory
 

@@ -1,5 +1,5 @@
 ''' <summary>
-'''   Key-field definitions per AGS4 group. Each KEY group maps to a list of
+'''   Key-field definitions per AGS 3.1 group. Each KEY group maps to a list of
 '''   <see cref="KeyDef"/>; fields written with "?" are optional (may be blank).
 ''' </summary>
 Public Module KeyUniqueMap
